@@ -10,10 +10,11 @@ namespace IntelODESolverLibrary
 	public class ODESolverPlugin : IPluginLowLevelEvaluation, IPluginHandleEvaluation
 	{
 		private List<IFunction> functions;
+		private TermInfo[] termInfos;
 
 		public AssemblyInfo[] Dependences => new AssemblyInfo[0];
 
-		public TermInfo[] TermsHandled => functions.Select(f => f.GetTermInfo("ENG")).ToArray();
+		public TermInfo[] TermsHandled => termInfos;
 
 		public void Initialize()
 		{
@@ -23,6 +24,7 @@ namespace IntelODESolverLibrary
 			functions.AddRange(rkm9mka.Arguments.Select(count => new rkm9mka(count)));
 			functions.AddRange(mk52lfn.Arguments.Select(count => new mk52lfn(count)));
 			functions.AddRange(mk52lfa.Arguments.Select(count => new mk52lfa(count)));
+			termInfos = functions.Select(f => f.GetTermInfo("ENG")).ToArray();
 		}
 
 		public bool ExpressionEvaluation(Term root, Term[][] args, ref Store context, ref Term[] result)

@@ -44,7 +44,7 @@ namespace SMath.Math
 			Expand(terms, store, expanded);
 			try
 			{
-				return Expression.Calculate(expanded.ToArray(), store).obj.ToTerms();
+				return Expression.Evaluate(expanded).obj.ToTerms();
 			}
 			catch (Exception)
 			{
@@ -94,6 +94,12 @@ namespace SMath.Math
 		{
 			var expanded = new List<Term>();
 			Decision.Expand(terms, store, expanded);
+			return Evaluate(expanded);
+		}
+
+		/// <summary>Computes terms whose definitions are already put in.</summary>
+		internal static TNumber Evaluate(List<Term> expanded)
+		{
 			var stack = new Stack<TObject>();
 			foreach (Term term in expanded)
 			{
