@@ -6,7 +6,7 @@ Public Class WizFunctions
 	Implements Manager.IPluginHandleEvaluation
 	Implements Math.IPluginLowLevelEvaluation
 	''' <summary>
-	''' Created anew on each file pick in GetFileName.
+	''' Created anew on each file pick in GetFileName, which disposes the previous one.
 	''' </summary>
 	Friend WithEvents odlgTextFile As OpenFileDialog
 	Private termInfos As Manager.TermInfo()
@@ -105,14 +105,14 @@ Public Class WizFunctions
 	End Function
 
 	''' <summary>
-	''' Overwrites the whole file from iniValues. With no entries nothing is written, so an existing
-	''' file keeps its old content.
+	''' Overwrites the whole file from iniValues. With no entries an existing file is emptied, and
+	''' no new file is made.
 	''' </summary>
 	Private Function WriteIniFile() As Boolean
 		Dim bSuccess As Boolean
 
 		bSuccess = False
-		If iniValues.Count > 0 Then
+		If iniValues.Count > 0 Or FileIO.FileSystem.FileExists(iniFileName) Then
 			Dim swInifile As StreamWriter
 			swInifile = FileIO.FileSystem.OpenTextFileWriter(iniFileName, False)
 			For Each sItem As KeyValuePair(Of String, String) In iniValues
@@ -128,8 +128,8 @@ Public Class WizFunctions
 
 	''' <summary>
 	''' Stores terms as flat triples of text, type and child count. For example, two terms give
-	''' "a,t,c,b,t,c", and the trailing comma is cut off. Convert2Terms splits on every comma, so
-	''' term text must not contain one.
+	''' "a,t,c,b,t,c", and the trailing comma is cut off. Convert2Terms splits only on commas outside
+	''' quotes, so only quoted term text may contain one.
 	''' </summary>
 	Private Sub Add2IniList(sKey As String, tTerms As Manager.Term())
 		Dim sValue As String = Nothing		' value string to save
@@ -164,7 +164,7 @@ Public Class WizFunctions
 		Dim sValues As String()
 
 		tiCurrent = New List(Of Manager.Term)
-		sValues = sValue.Split(",")
+		sValues = System.Text.RegularExpressions.Regex.Split(sValue, ",(?=(?:[^""]*""[^""]*"")*[^""]*$)")
 		For counter As Integer = sValues.GetLowerBound(0) To sValues.GetUpperBound(0) Step 3
 			ttType = sValues(counter + 1)
 			' For types above 1 only the text before the first "(" is kept as the name.
@@ -209,6 +209,7 @@ Public Class WizFunctions
 	Private Function GetFileName() As String
 		Dim sFileName As String
 
+		If Not odlgTextFile Is Nothing Then odlgTextFile.Dispose()
 		odlgTextFile = New OpenFileDialog
 		Try
 			With odlgTextFile
@@ -333,56 +334,62 @@ Public Class WizFunctions
 					If Not srInifile Is Nothing Then
 						' The file layout is a title line, a line of column names, then data rows
 						' whose first field is matched against the second argument.
-						sLine = srInifile.ReadLine				' skip title
-						sLine = srInifile.ReadLine				' read column names
-						sColumns = sLine.Split(",")
+						Try
+							sLine = srInifile.ReadLine				' skip title
+							sLine = srInifile.ReadLine				' read column names
+							sColumns = sLine.Split(",")
 
-						While Not srInifile.EndOfStream			' scan for item in key column
-							sLine = srInifile.ReadLine
-							sArray = sLine.Split(",")
-							sKey = UnSmathString(Math.Decision.Preprocessing(args(1), context)(0).ToString)
-							If sArray(0) = sKey Then
-								iValue = 0
-								For Each sItem As String In sArray
-									' A "null" column is returned in the result but is not
-									' assigned to a variable. A text value is wrapped in quotes.
-									If sColumns(iValue) = "null" Then
-										If IsNumeric(sItem) Then
-											tiAssign = Manager.Converter.ToTerms(sItem)
-										Else
-											tiAssign = Manager.Converter.ToTerms(SMathString(sItem))
-										End If
-									Else
-										' A "name:unit" header assigns value*unit to name. For
-										' example, "L:m" with 5 gives L = 5*m, and a unit of
-										' "null" assigns the bare value.
-										If InStr(sColumns(iValue), ":") > 0 Then
-											sTarget = sColumns(iValue)
-											sTarget = sTarget.Split(":"c)(0)
-											Dim sUnit As String = sColumns(iValue).Split(":"c)(1)
-											If sUnit = "null" Then
-												tiAssign = Manager.Converter.ToTerms((sItem))
+							While Not srInifile.EndOfStream			' scan for item in key column
+								sLine = srInifile.ReadLine
+								sArray = sLine.Split(",")
+								sKey = UnSmathString(Math.Decision.Preprocessing(args(1), context)(0).ToString)
+								If sArray(0) = sKey Then
+									iValue = 0
+									For Each sItem As String In sArray.Take(sColumns.Length)
+										' A "null" column is returned in the result but is not
+										' assigned to a variable. A text value is wrapped in quotes.
+										If sColumns(iValue) = "null" Then
+											If IsNumeric(sItem) Then
+												tiAssign = Manager.Converter.ToTerms(sItem)
 											Else
-												tiAssign = Manager.Converter.ToTerms((sItem) & "*" & sUnit)
+												tiAssign = Manager.Converter.ToTerms(SMathString(sItem))
 											End If
-											context.AddDefinition(sTarget, tiAssign)
 										Else
-											tiAssign = Manager.Converter.ToTerms(sItem)
-											context.AddDefinition(sColumns(iValue), tiAssign)
+											' A "name:unit" header assigns value*unit to name. For
+											' example, "L:m" with 5 gives L = 5*m, and a unit of
+											' "null" assigns the bare value.
+											If InStr(sColumns(iValue), ":") > 0 Then
+												sTarget = sColumns(iValue)
+												sTarget = sTarget.Split(":"c)(0)
+												Dim sUnit As String = sColumns(iValue).Split(":"c)(1)
+												If sUnit = "null" Then
+													tiAssign = Manager.Converter.ToTerms((sItem))
+												Else
+													tiAssign = Manager.Converter.ToTerms((sItem) & "*" & sUnit)
+												End If
+												context.AddDefinition(sTarget, tiAssign)
+											Else
+												tiAssign = Manager.Converter.ToTerms(sItem)
+												context.AddDefinition(sColumns(iValue), tiAssign)
+											End If
 										End If
-									End If
-									tifnreturn.AddRange(tiAssign)
-									iValue += 1
-								Next
-								' Builds a column matrix. For 3 fields this is the 3 values, then
-								' row count 3 and column count 1, then a Mat term with 5 children.
-								tifnreturn.AddRange(Manager.Converter.ToTerms(iValue))
-								tifnreturn.AddRange(Manager.Converter.ToTerms(1))
-								tifnreturn.Add(New Manager.Term(Manager.Functions.Mat, Manager.TermType.[Function], iValue + 2))
-								Exit While
-							End If
-						End While
-						srInifile.Close()
+										tifnreturn.AddRange(tiAssign)
+										iValue += 1
+									Next
+									' Builds a column matrix. For 3 fields this is the 3 values, then
+									' row count 3 and column count 1, then a Mat term with 5 children.
+									tifnreturn.AddRange(Manager.Converter.ToTerms(iValue))
+									tifnreturn.AddRange(Manager.Converter.ToTerms(1))
+									tifnreturn.Add(New Manager.Term(Manager.Functions.Mat, Manager.TermType.[Function], iValue + 2))
+									Exit While
+								End If
+							End While
+						Finally
+							srInifile.Close()
+						End Try
+						If tifnreturn.Count = 0 Then				' no row has the key
+							tifnreturn.AddRange(Manager.Converter.ToTerms(0))
+						End If
 					Else
 						tifnreturn.AddRange(Manager.Converter.ToTerms(0))
 					End If

@@ -94,6 +94,7 @@ Public Class WizFunctionsTests
 		Assert.Equal(Converter.ToTerms("7"), Decision.Preprocessing(Converter.ToTerms("n"), context))
 		Assert.Equal(Converter.ToTerms("9"), Decision.Preprocessing(Converter.ToTerms("c"), context))
 		Assert.False(context.IsDefined(Converter.ToTerms("null")))
+		Assert.Equal(Converter.ToTerms("0"), Evaluate(Start(), "zgdata", "fn", """z"""))
 	End Sub
 
 	<Fact>
