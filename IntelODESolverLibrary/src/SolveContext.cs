@@ -10,7 +10,7 @@ namespace IntelODESolverLibrary
 	/// All state is static, so only one solve can run at a time, and Init must run before the
 	/// native solver calls Functions.
 	/// </summary>
-	public  class SolveContext
+	public class SolveContext
 	{
 		public static Store store;
 		public static Term[] system;
@@ -34,54 +34,50 @@ namespace IntelODESolverLibrary
 			Term timeTerm = SolveContext.t;
 			Term stateTerm = SolveContext.x;
 			Term indexTerm = new Term(SMath.Manager.Functions.El, TermType.Function, 2);
-			TMatrix tmatrix = new TMatrix(new TNumber[n, 1]);
+			TMatrix state = new TMatrix(new TNumber[n, 1]);
 			Term[] timeValue = new TNumber(t, 1.0).obj.ToTerms();
 			for (int j = 0; j < n; j++)
 			{
-				tmatrix.unit.SetValue(new TNumber(x[j], 1.0), j, 0);
+				state.unit.SetValue(new TNumber(x[j], 1.0), j, 0);
 			}
-			int num = 0;
-			int i = terms.Length;
+			int pos = 0;
+			int length = terms.Length;
 			List<Term> list = new List<Term>();
-			while (num < i)
+			while (pos < length)
 			{
-				Term term3 = terms[num];
+				Term term = terms[pos];
 				// The sequence x, index, El becomes the single state entry x[index], read with the
-				// 1-based index as row index−1; num then skips past the index and El. An index
+				// 1-based index as row index−1; pos then skips past the index and El. An index
 				// made of several terms does not match here, so x is replaced by the whole vector
 				// instead.
-				if (num < i - 2 && term3.Equals(stateTerm) && terms[num + 2].Equals(indexTerm))
+				if (pos < length - 2 && term.Equals(stateTerm) && terms[pos + 2].Equals(indexTerm))
 				{
-					Term[] array = new Term[]
-					{
-						terms[num + 1]
-					};
-					int num4 = (int)Expression.Calculate(array, store).obj.ToDouble();
-					list.AddRange(tmatrix.unit[num4 - 1, 0].obj.ToTerms());
-					num += 2;
+					int index = (int)Expression.Calculate(new Term[] { terms[pos + 1] }, store).obj.ToDouble();
+					list.AddRange(state.unit[index - 1, 0].obj.ToTerms());
+					pos += 2;
 				}
-				else if (term3.Equals(stateTerm))
+				else if (term.Equals(stateTerm))
 				{
-					list.AddRange(tmatrix.ToTerms());
+					list.AddRange(state.ToTerms());
 				}
-				else if (term3.Equals(timeTerm))
+				else if (term.Equals(timeTerm))
 				{
 					list.AddRange(timeValue);
 				}
 				else
 				{
-					list.Add(term3);
+					list.Add(term);
 				}
-				num++;
+				pos++;
 			}
-			Term[] array3 = Decision.Preprocessing(list.ToArray(), ref store);
+			Term[] expanded = Decision.Preprocessing(list.ToArray(), ref store);
 			// The system must evaluate to a matrix with at least n rows, or the cast or the row
 			// read fails.
-			TMatrix tmatrix2 = (TMatrix)Expression.Calculate(array3, store);
+			TMatrix derivatives = (TMatrix)Expression.Calculate(expanded, store);
 			int k = 0;
 			while (k < n)
 			{
-				dx[k] = tmatrix2.unit[k, 0].obj.ToDouble();
+				dx[k] = derivatives.unit[k, 0].obj.ToDouble();
 				k++;
 			}
 		}
