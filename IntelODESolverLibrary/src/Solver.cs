@@ -78,7 +78,6 @@ namespace IntelODESolverLibrary
 		[DllImport(Solver.Library)]
 		private static extern void dodesol_rkm9st(int* ipar, int* n, double* t, double* tEnd, double* y, Rhs rhs, double* h, double* hm, double* ep, double* tr, double* dpar, int* kd, int* ierr);
 
-		[return: MarshalAs(UnmanagedType.U1)]
 		public virtual bool ExpressionEvaluation(Term value, Term[][] args, ref Store store, ref Term[] terms)
 		{
 			return Solver.Solve(args, ref store, ref terms, (ipar, n, t, tEnd, y, h, hm, ep, tr, dpar, kd, ierr) => dodesol_rkm9st(ipar, n, t, tEnd, y, Solver.rhs, h, hm, ep, tr, dpar, kd, ierr));
@@ -90,7 +89,6 @@ namespace IntelODESolverLibrary
 		[DllImport(Solver.Library)]
 		private static extern void dodesol_rkm9mkn(int* ipar, int* n, double* t, double* tEnd, double* y, Rhs rhs, double* h, double* hm, double* ep, double* tr, double* dpar, int* kd, int* ierr);
 
-		[return: MarshalAs(UnmanagedType.U1)]
 		public virtual bool ExpressionEvaluation(Term value, Term[][] args, ref Store store, ref Term[] terms)
 		{
 			return Solver.Solve(args, ref store, ref terms, (ipar, n, t, tEnd, y, h, hm, ep, tr, dpar, kd, ierr) => dodesol_rkm9mkn(ipar, n, t, tEnd, y, Solver.rhs, h, hm, ep, tr, dpar, kd, ierr));
@@ -102,7 +100,6 @@ namespace IntelODESolverLibrary
 		[DllImport(Solver.Library)]
 		private static extern void dodesol_rkm9mka(int* ipar, int* n, double* t, double* tEnd, double* y, Rhs rhs, Jacmat jacmat, double* h, double* hm, double* ep, double* tr, double* dpar, int* kd, int* ierr);
 
-		[return: MarshalAs(UnmanagedType.U1)]
 		public virtual bool ExpressionEvaluation(Term value, Term[][] args, ref Store store, ref Term[] terms)
 		{
 			return Solver.Solve(args, ref store, ref terms, (ipar, n, t, tEnd, y, h, hm, ep, tr, dpar, kd, ierr) => dodesol_rkm9mka(ipar, n, t, tEnd, y, Solver.rhs, Solver.jacmat, h, hm, ep, tr, dpar, kd, ierr));
@@ -114,7 +111,6 @@ namespace IntelODESolverLibrary
 		[DllImport(Solver.Library)]
 		private static extern void dodesol_mk52lfn(int* ipar, int* n, double* t, double* tEnd, double* y, Rhs rhs, double* h, double* hm, double* ep, double* tr, double* dpar, int* kd, int* ierr);
 
-		[return: MarshalAs(UnmanagedType.U1)]
 		public virtual bool ExpressionEvaluation(Term value, Term[][] args, ref Store store, ref Term[] terms)
 		{
 			return Solver.Solve(args, ref store, ref terms, (ipar, n, t, tEnd, y, h, hm, ep, tr, dpar, kd, ierr) => dodesol_mk52lfn(ipar, n, t, tEnd, y, Solver.rhs, h, hm, ep, tr, dpar, kd, ierr));
@@ -126,7 +122,6 @@ namespace IntelODESolverLibrary
 		[DllImport(Solver.Library)]
 		private static extern void dodesol_mk52lfa(int* ipar, int* n, double* t, double* tEnd, double* y, Rhs rhs, Jacmat jacmat, double* h, double* hm, double* ep, double* tr, double* dpar, int* kd, int* ierr);
 
-		[return: MarshalAs(UnmanagedType.U1)]
 		public virtual bool ExpressionEvaluation(Term value, Term[][] args, ref Store store, ref Term[] terms)
 		{
 			return Solver.Solve(args, ref store, ref terms, (ipar, n, t, tEnd, y, h, hm, ep, tr, dpar, kd, ierr) => dodesol_mk52lfa(ipar, n, t, tEnd, y, Solver.rhs, Solver.jacmat, h, hm, ep, tr, dpar, kd, ierr));

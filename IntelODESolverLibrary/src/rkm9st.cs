@@ -1,5 +1,4 @@
 using System;
-using System.Runtime.InteropServices;
 using SMath.Manager;
 using SMath.Math;
 using SMath.Math.Numeric;
@@ -44,7 +43,6 @@ namespace IntelODESolverLibrary
 			return new TermInfo(this.info.Text, this.info.Type, description, FunctionSections.None, true, arguments);
 		}
 
-		[return: MarshalAs(UnmanagedType.U1)]
 		public virtual bool NumericEvaluation(Term value, TNumber[] args, ref TNumber result)
 		{
 			return true;
@@ -58,7 +56,7 @@ namespace IntelODESolverLibrary
 		{
 		}
 
-		protected virtual void Dispose([MarshalAs(UnmanagedType.U1)] bool disposing)
+		protected virtual void Dispose(bool disposing)
 		{
 			if (disposing)
 			{
