@@ -301,7 +301,7 @@ Public Class WizFunctions
 					Dim sKey As String = args(0)(0).ToString
 					Dim sValue As String = Nothing
 					Dim tiAssign() As Manager.Term
-					Dim srInifile As StreamReader = Nothing
+					Dim srDataFile As StreamReader = Nothing
 					Dim sFileName As String = Nothing
 					Dim sLine As String = Nothing
 					Dim sArray As String()
@@ -312,12 +312,12 @@ Public Class WizFunctions
 					If context.IsDefined(args(0)) Then				' key exists in memory
 						' The key's value is a quoted path, so the quotes are stripped before
 						' opening.
-						srInifile = File.OpenText(UnSmathString(Math.Decision.Preprocessing(args(0), context)(0).ToString))
+						srDataFile = File.OpenText(UnSmathString(Math.Decision.Preprocessing(args(0), context)(0).ToString))
 					Else
 						If iniValues.TryGetValue(sKey, sValue) Then		' Key is in .csv ini file
 							tiAssign = Convert2Terms(sValue).ToArray
 							context.AddDefinition(sKey, tiAssign)
-							srInifile = File.OpenText(UnSmathString(Math.Decision.Preprocessing(args(0), context)(0).ToString))
+							srDataFile = File.OpenText(UnSmathString(Math.Decision.Preprocessing(args(0), context)(0).ToString))
 						Else 			' Does not exist at all
 							sFileName = GetFileName()
 							If sFileName = Nothing Then
@@ -326,21 +326,21 @@ Public Class WizFunctions
 								tiAssign = New Manager.Term() {New Manager.Term(SMathString(sFileName), Manager.TermType.Operand, 0)}
 								context.AddDefinition(sKey, tiAssign)
 								Add2IniList(sKey, tiAssign)
-								srInifile = File.OpenText(sFileName)
+								srDataFile = File.OpenText(sFileName)
 							End If
 						End If
 					End If
 
-					If Not srInifile Is Nothing Then
+					If Not srDataFile Is Nothing Then
 						' The file layout is a title line, a line of column names, then data rows
 						' whose first field is matched against the second argument.
 						Try
-							sLine = srInifile.ReadLine				' skip title
-							sLine = srInifile.ReadLine				' read column names
+							sLine = srDataFile.ReadLine				' skip title
+							sLine = srDataFile.ReadLine				' read column names
 							sColumns = sLine.Split(",")
 
-							While Not srInifile.EndOfStream			' scan for item in key column
-								sLine = srInifile.ReadLine
+							While Not srDataFile.EndOfStream			' scan for item in key column
+								sLine = srDataFile.ReadLine
 								sArray = sLine.Split(",")
 								sKey = UnSmathString(Math.Decision.Preprocessing(args(1), context)(0).ToString)
 								If sArray(0) = sKey Then
@@ -385,7 +385,7 @@ Public Class WizFunctions
 								End If
 							End While
 						Finally
-							srInifile.Close()
+							srDataFile.Close()
 						End Try
 						If tifnreturn.Count = 0 Then				' no row has the key
 							tifnreturn.AddRange(Manager.Converter.ToTerms(0))
