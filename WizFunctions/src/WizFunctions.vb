@@ -23,13 +23,13 @@ Public Class WizFunctions
 
 	Public Sub Initialize() Implements Manager.IPlugin.Initialize
 		Me.termInfos = New Manager.TermInfo() {
-	New Manager.TermInfo("zztest", 3, " Debug terms", 0, True),
-	New Manager.TermInfo("zgfile", 3, " (fn) - Get file name", 0, True),
-	New Manager.TermInfo("zgdata", 3, " (fn,key) - Get data for key from file fn", 0, True),
-	New Manager.TermInfo("zgival", 3, " (key) - Returns the value for key", 0, True),
-	New Manager.TermInfo("zsival", 3, " (key,value) - Set the value for key", 0, True),
-	New Manager.TermInfo("zdikey", 3, " (key) - Delete the key and value", 0, True),
-	New Manager.TermInfo("zgilist", 3, " Get the list of ini keys and values", 0, True)}
+	New Manager.TermInfo("zztest", Manager.TermType.[Function], " Debug terms", Manager.FunctionSections.None, True),
+	New Manager.TermInfo("zgfile", Manager.TermType.[Function], " (fn) - Get file name", Manager.FunctionSections.None, True),
+	New Manager.TermInfo("zgdata", Manager.TermType.[Function], " (fn,key) - Get data for key from file fn", Manager.FunctionSections.None, True),
+	New Manager.TermInfo("zgival", Manager.TermType.[Function], " (key) - Returns the value for key", Manager.FunctionSections.None, True),
+	New Manager.TermInfo("zsival", Manager.TermType.[Function], " (key,value) - Set the value for key", Manager.FunctionSections.None, True),
+	New Manager.TermInfo("zdikey", Manager.TermType.[Function], " (key) - Delete the key and value", Manager.FunctionSections.None, True),
+	New Manager.TermInfo("zgilist", Manager.TermType.[Function], " Get the list of ini keys and values", Manager.FunctionSections.None, True)}
 		Me.assemblyInfos = New Manager.AssemblyInfo() {
 	New Manager.AssemblyInfo("Smath Studio", New Version(0, 96), New Guid("a37cba83-b69c-4c71-9992-55ff666763bd"))}
 
@@ -242,7 +242,7 @@ Public Class WizFunctions
 		Dim bSuccess As Boolean = False
 
 #Region "Terms"
-		If root.Type = 3 And root.Text = "zztest" Then
+		If root.Type = Manager.TermType.[Function] And root.Text = "zztest" Then
 
 			Dim sString As String = Nothing
 			Dim target() As Manager.Term
@@ -266,7 +266,7 @@ Public Class WizFunctions
 			tifnreturn.AddRange(Manager.Converter.ToTerms(1))
 		Else
 			' ***************** zgfile *****************
-			If root.Type = 3 And root.Text = "zgfile" And root.ChildCount = 1 Then
+			If root.Type = Manager.TermType.[Function] And root.Text = "zgfile" And root.ChildCount = 1 Then
 				Dim sKey As String = args(0)(0).ToString
 				Dim sValue As String = Nothing
 				Dim tiAssign As Manager.Term()
@@ -297,7 +297,7 @@ Public Class WizFunctions
 				End If
 			Else
 				' ***************** zgdata ******************
-				If root.Type = 3 And root.Text = "zgdata" And root.ChildCount = 2 Then
+				If root.Type = Manager.TermType.[Function] And root.Text = "zgdata" And root.ChildCount = 2 Then
 					Dim sKey As String = args(0)(0).ToString
 					Dim sValue As String = Nothing
 					Dim tiAssign() As Manager.Term
@@ -395,7 +395,7 @@ Public Class WizFunctions
 					End If
 				Else
 					' ************* zgival *******************
-					If root.Type = 3 And root.Text = "zgival" And root.ChildCount = 1 Then
+					If root.Type = Manager.TermType.[Function] And root.Text = "zgival" And root.ChildCount = 1 Then
 						Dim sKey As String = args(0)(0).ToString
 						Dim sValue As String = Nothing
 						Dim tiAssign() As Manager.Term
@@ -409,7 +409,7 @@ Public Class WizFunctions
 						End If
 					Else
 						' ************** zsival ******************
-						If root.Type = 3 And root.Text = "zsival" And root.ChildCount = 2 Then
+						If root.Type = Manager.TermType.[Function] And root.Text = "zsival" And root.ChildCount = 2 Then
 							Dim sKey As String = args(0)(0).ToString
 							Dim tiAssign As Manager.Term()
 
@@ -421,7 +421,7 @@ Public Class WizFunctions
 							tifnreturn.AddRange(tiAssign)
 						Else
 							' ************ zdikey *******************
-							If root.Type = 3 And root.Text = "zdikey" And root.ChildCount = 1 Then
+							If root.Type = Manager.TermType.[Function] And root.Text = "zdikey" And root.ChildCount = 1 Then
 								Dim sKey As String = args(0)(0).ToString
 
 								' Only the stored entry is removed; a definition already made in
@@ -435,7 +435,7 @@ Public Class WizFunctions
 								End If
 							Else
 								' *************** zgilist ****************
-								If root.Type = 3 And root.Text = "zgilist" And root.ChildCount = 1 Then
+								If root.Type = Manager.TermType.[Function] And root.Text = "zgilist" And root.ChildCount = 1 Then
 									If iniValues.Count = 0 Then
 										tifnreturn.AddRange(Manager.Converter.ToTerms(0))
 									Else
