@@ -133,7 +133,6 @@ Public Class WizFunctions
 	''' </summary>
 	Private Sub Add2IniList(sKey As String, tTerms As Manager.Term())
 		Dim sValue As String = Nothing		' value string to save
-		Dim sItem As String = Nothing			' Item from term array
 
 		For counter As Integer = tTerms.GetLowerBound(0) To tTerms.GetUpperBound(0)
 			sValue = sValue &
@@ -182,11 +181,7 @@ Public Class WizFunctions
 	End Function
 
 	Private Function SMathString(s As String) As String
-		Dim s1 As String
-
-		s1 = """" & s & """"
-
-		Return s1
+		Return """" & s & """"
 
 	End Function
 
@@ -195,11 +190,7 @@ Public Class WizFunctions
 	''' needs at least two characters.
 	''' </summary>
 	Private Function UnSmathString(s As String) As String
-		Dim s1 As String
-
-		s1 = Mid(s, 2, Len(s) - 2)
-
-		Return s1
+		Return Mid(s, 2, Len(s) - 2)
 
 	End Function
 
@@ -207,8 +198,6 @@ Public Class WizFunctions
 	''' Returns Nothing when the dialog is cancelled or throws.
 	''' </summary>
 	Private Function GetFileName() As String
-		Dim sFileName As String
-
 		If Not odlgTextFile Is Nothing Then odlgTextFile.Dispose()
 		odlgTextFile = New OpenFileDialog
 		Try
@@ -222,8 +211,7 @@ Public Class WizFunctions
 				.Title = "Select a file to open"
 				.ValidateNames = True
 				If (.ShowDialog() = DialogResult.OK) Then
-					sFileName = odlgTextFile.FileName
-					Return sFileName
+					Return .FileName
 				End If
 			End With
 		Catch ex As Exception
@@ -363,9 +351,9 @@ Public Class WizFunctions
 												sTarget = sTarget.Split(":"c)(0)
 												Dim sUnit As String = sColumns(iValue).Split(":"c)(1)
 												If sUnit = "null" Then
-													tiAssign = Manager.Converter.ToTerms((sItem))
+													tiAssign = Manager.Converter.ToTerms(sItem)
 												Else
-													tiAssign = Manager.Converter.ToTerms((sItem) & "*" & sUnit)
+													tiAssign = Manager.Converter.ToTerms(sItem & "*" & sUnit)
 												End If
 												context.AddDefinition(sTarget, tiAssign)
 											Else
